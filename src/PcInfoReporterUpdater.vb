@@ -32,7 +32,7 @@ Public Class PcInfoReporterUpdater
 
     Private waitMin As Integer
     Private t As Thread
-    Private serviceCanStop As Boolean
+    Private serviceCanStop As Boolean = True
 
     Public Sub New()
         Me.ServiceName = "PcInfoReporter"
@@ -50,10 +50,10 @@ Public Class PcInfoReporterUpdater
 
         Try
             Dim softwareKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE")
-            ipServer = CStr(softwareKey.OpenSubKey("pcinforeporter").GetValue("ip_server"))
+            ipServer = softwareKey.OpenSubKey("pcinforeporter").GetValue("ip_server").ToString()
             version = CStr(My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\pcinforeporter", "version", My.Application.Info.Version.ToString()))
         Catch ex As Exception
-            Application.Exit()
+            Exit Sub
         End Try
 
         Try
@@ -126,6 +126,7 @@ Public Class PcInfoReporterUpdater
                 proc.StartInfo = startInfo
                 proc.Start()
                 proc.WaitForExit()
+                proc.Dispose()
                 serviceCanStop = True
                 Thread.Sleep(waitMin * 1000 * 60)
             Loop
@@ -139,7 +140,7 @@ Public Class PcInfoReporterUpdater
     End Sub
 
     Protected Overrides Sub OnStop()
-        Do While Not serviceCanStop
+        Do While Not serviceCanStop AndAlso t.IsAlive
             Thread.Sleep(1000)
         Loop
         t.Abort()
@@ -163,6 +164,8 @@ Public Class PcInfoReporterUpdater
                 ServiceProcess.ServiceBase.Run(New PcInfoReporterUpdater())
             End If
         Catch ex As Exception
+            Console.WriteLine(ex.Message)
+            Environment.ExitCode = 1
         End Try
     End Sub
 

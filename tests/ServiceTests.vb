@@ -30,9 +30,9 @@ Public Class ServiceTests
         Return XElement.Load(valuesFile).Elements().Single(Function(v) v.@name = name).Value
     End Function
 
-    ' Starts the service as the start does, reads its output up to PcInfoReporter's line, then stops it with TERM
-    ' once Mono, which writes its registry to disk some seconds after a change, has saved the serial.
-    Private Function RunService() As String
+    ' Starts the service as the start does, reads its output up to lastLine (PcInfoReporter's line unless given), then
+    ' stops it with TERM once Mono, which writes its registry to disk some seconds after a change, has saved the serial.
+    Private Function RunService(Optional lastLine As String = "PcInfoReporter.exe -r") As String
         Dim process As Process = Mono(String.Format("""{0}"" -l:""{1}"" ""{2}""", Path.Combine(service, "mono-service.exe"), Path.Combine(run, "lock"), Path.Combine(service, "PcInfoReporterUpdater.exe")))
         Dim output As New StringBuilder()
         Dim reading As Task = Task.Run(Sub()
@@ -40,9 +40,9 @@ Public Class ServiceTests
                                            Do
                                                line = process.StandardOutput.ReadLine()
                                                output.AppendLine(line)
-                                           Loop Until line Is Nothing OrElse line.StartsWith("PcInfoReporter.exe -r")
+                                           Loop Until line Is Nothing OrElse line.StartsWith(lastLine)
                                        End Sub)
-        Dim reported As Boolean = reading.Wait(60000) AndAlso output.ToString().Contains("PcInfoReporter.exe -r")
+        Dim reported As Boolean = reading.Wait(60000) AndAlso output.ToString().Contains(lastLine)
         Threading.Thread.Sleep(5000)
         Diagnostics.Process.Start("kill", "-TERM " & process.Id).WaitForExit()
         Dim stopped As Boolean = process.WaitForExit(60000)
@@ -93,6 +93,9 @@ Public Class ServiceTests
             SetValue("serial_pc", "not-issued")
             RunService()
             Assert.Matches("^[0-9a-f]{32}$", GetValue("serial_pc"))
+
+            File.Delete(Path.Combine(service, "PcInfoReporter.exe"))
+            RunService("PcInfoReporter esta actualizado.")
         Finally
             server.Kill()
             Directory.Delete(run, True)
