@@ -67,7 +67,7 @@ Public Class PcInfoReporterUpdater
             If http.status <> 200 Then
                 Throw New Exception()
             End If
-            If http.responseText.ToString() = "no" Then
+            If http.responseText = "no" Then
                 Console.WriteLine("PcInfoReporter esta actualizado.")
             Else
                 Dim zipPath As String = Application.StartupPath & "\PcInfoReporter.zip"
@@ -76,7 +76,7 @@ Public Class PcInfoReporterUpdater
                 If File.Exists(zipPath) Then
                     File.Delete(zipPath)
                 End If
-                My.Computer.Network.DownloadFile(http.responseText.ToString(), zipPath)
+                My.Computer.Network.DownloadFile(http.responseText, zipPath)
                 Using zip As ZipFile = ZipFile.Read(zipPath)
                     For Each entry As ZipEntry In zip
                         entry.Extract(extractPath, ExtractExistingFileAction.OverwriteSilently)
@@ -97,7 +97,7 @@ Public Class PcInfoReporterUpdater
                 http.setRequestHeader("Content-length", CStr(Len(params)))
                 http.setRequestHeader("Connection", "close")
                 http.send(params)
-                My.Computer.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\pcinforeporter", "serial_pc", http.responseText.ToString())
+                My.Computer.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\pcinforeporter", "serial_pc", http.responseText)
             Else
                 http = New XMLHTTP
                 params = "serial=" & serial & "&change_serial=true"
@@ -109,8 +109,8 @@ Public Class PcInfoReporterUpdater
                 If http.status <> 200 Then
                     Throw New Exception()
                 End If
-                If http.responseText.ToString() <> "false" Then
-                    My.Computer.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\pcinforeporter", "serial_pc", http.responseText.ToString())
+                If http.responseText <> "false" Then
+                    My.Computer.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\pcinforeporter", "serial_pc", http.responseText)
                 End If
             End If
         Catch ex As Exception
