@@ -6,21 +6,21 @@ Imports Ionic.Zip
 <System.ComponentModel.RunInstaller(True)> Public Class MyProjectInstaller
     Inherits System.Configuration.Install.Installer
 
-    Private serviceInstaller1 As ServiceProcess.ServiceInstaller
+    Private serviceInstaller As ServiceProcess.ServiceInstaller
     Private processInstaller As ServiceProcess.ServiceProcessInstaller
 
     Public Sub New()
         MyBase.New()
 
         processInstaller = New ServiceProcess.ServiceProcessInstaller()
-        serviceInstaller1 = New ServiceProcess.ServiceInstaller()
+        serviceInstaller = New ServiceProcess.ServiceInstaller()
 
         'Here you can set properties
         processInstaller.Account = ServiceProcess.ServiceAccount.LocalSystem
-        serviceInstaller1.StartType = ServiceProcess.ServiceStartMode.Automatic
-        serviceInstaller1.ServiceName = "PcInfoReporter"
+        serviceInstaller.StartType = ServiceProcess.ServiceStartMode.Automatic
+        serviceInstaller.ServiceName = "PcInfoReporter"
 
-        Me.Installers.Add(serviceInstaller1)
+        Me.Installers.Add(serviceInstaller)
         Me.Installers.Add(processInstaller)
 
     End Sub
