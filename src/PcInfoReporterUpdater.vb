@@ -31,7 +31,7 @@ Public Class PcInfoReporterUpdater
     Inherits ServiceProcess.ServiceBase
 
     Private waitMin As Integer
-    Private t As Thread
+    Private serviceThread As Thread
     Private serviceCanStop As Boolean = True
 
     Public Sub New()
@@ -135,15 +135,15 @@ Public Class PcInfoReporterUpdater
     End Sub
 
     Protected Overrides Sub OnStart(ByVal args() As String)
-        t = New Thread(AddressOf startService)
-        t.Start()
+        serviceThread = New Thread(AddressOf startService)
+        serviceThread.Start()
     End Sub
 
     Protected Overrides Sub OnStop()
-        Do While Not serviceCanStop AndAlso t.IsAlive
+        Do While Not serviceCanStop AndAlso serviceThread.IsAlive
             Thread.Sleep(1000)
         Loop
-        t.Abort()
+        serviceThread.Abort()
     End Sub
 
     <STAThread()> _
